@@ -27,9 +27,9 @@ Namespace My
     Friend Module MySettingsProperty
         
         <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
-        Friend ReadOnly Property Settings() As Global.Settings
+        Friend ReadOnly Property Settings() As Global.org.Settings
             Get
-                Return Global.Settings.Default
+                Return Global.org.Settings.Default
             End Get
         End Property
     End Module

@@ -4,12 +4,6 @@ Namespace talrora.xupws
     ''' Completion handlers for the asynchronous calls of the SOAP service proxy. Shutdown returns
     ''' no result, so it uses plain AsyncCompletedEventArgs.
     ''' </summary>
-    Public Delegate Sub checkStatusCompletedEventHandler(ByVal sender As Object, ByVal e As checkStatusCompletedEventArgs)
-
-    Public Delegate Sub sendEventCompletedEventHandler(ByVal sender As Object, ByVal e As sendEventCompletedEventArgs)
-
     Public Delegate Sub shutdownCompletedEventHandler(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
-
-    Public Delegate Sub startupCompletedEventHandler(ByVal sender As Object, ByVal e As startupCompletedEventArgs)
 
 End Namespace
