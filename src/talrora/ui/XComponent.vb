@@ -38,6 +38,7 @@ Namespace talrora.ui
                 Throw New XUnsupportedUIException("Unsupported element: " & elem.Name) With {.element = id}
             End If
             control = DirectCast(Activator.CreateInstance(t), Control)
+            control.Name = id
             For Each a As XmlAttribute In elem.Attributes
                 If a.Name <> "id" AndAlso a.NamespaceURI <> "http://www.w3.org/2000/xmlns/" Then
                     setAttr(a.Name, a.Value)
