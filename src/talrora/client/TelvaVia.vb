@@ -157,6 +157,9 @@ Public Class TelvaVia
 		Else
 			' No more applications running, exit the application
 			System.Windows.Forms.Application.Exit()
+			' Under Mono, Application.Exit ends only the calling thread's message loop, and this
+			' runs on the application's thread, so the process is ended here.
+			System.Environment.Exit(0)
 		End If
 	End Sub
 
