@@ -117,7 +117,7 @@ Public Class ClientAppTest
         Dim form As Form = openForm("Form")
         terminate(client)
         Assert.Contains("shutdown session=", requests.ToString())
-        Assert.True(form.IsDisposed OrElse Not Application.OpenForms.Cast(Of Form)().Contains(form))
+        Assert.NotNull(waitFor(Function() If(Application.OpenForms.Cast(Of Form)().Contains(form), Nothing, "")))
     End Sub
 
     <Fact>

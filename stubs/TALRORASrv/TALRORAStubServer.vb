@@ -93,9 +93,10 @@ Namespace talrora.stubs
                 w.WriteStartElement("soap", "Envelope", SOAP_NS)
                 If body.LocalName = "startup" Then
                     Dim models As XmlNode = doc.SelectSingleNode("/soap:Envelope/soap:Header/t:uiModelNamespaces", nsm)
-                    Dim res As StartupResponse = startup(read(Of StartupElem)(body), read(Of UIModelNamespaces)(models), sessionId)
+                    Dim req As StartupElem = read(Of StartupElem)(body)
+                    Dim res As StartupResponse = startup(req, read(Of UIModelNamespaces)(models), sessionId)
                     w.WriteStartElement("soap", "Header", SOAP_NS)
-                    write(w, New Session() With {.id = sessionId, .application = read(Of StartupElem)(body).application}, Nothing)
+                    write(w, New Session() With {.id = sessionId, .application = req.application}, Nothing)
                     write(w, New ServerInfo(), Nothing)
                     w.WriteEndElement()
                     w.WriteStartElement("soap", "Body", SOAP_NS)
