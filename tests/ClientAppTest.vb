@@ -111,13 +111,31 @@ Public Class ClientAppTest
         terminate(client)
     End Sub
 
+    ''' <summary>
+    ''' The tray runs on its own thread as Main runs it, and opens the application from its Open
+    ''' application window; Terminate is clicked in its Current applications submenu.
+    ''' </summary>
     <Fact>
-    Public Sub TerminateShutsTheSessionDown()
-        Dim client As XClientApp = start(HELLO, Nothing)
+    Public Sub TerminateFromTheTrayEndsOnlyTheApplication()
+        Dim tray As TelvaVia = Nothing
+        Dim trayThread As New Thread(Sub()
+                                         tray = New TelvaVia(True)
+                                         Application.Run()
+                                     End Sub)
+        trayThread.IsBackground = True
+        trayThread.Start()
+        Dim formOpen As Form = openForm("FormOpen")
+        onUI(formOpen, "serverCombo", Sub(c) c.Text = URL)
+        onUI(formOpen, "appCombo", Sub(c) c.Text = HELLO)
+        onUI(formOpen, "ButtonOpen", Sub(c) DirectCast(c, Button).PerformClick())
         Dim form As Form = openForm("Form")
-        terminate(client)
+        Dim appThread As Thread = DirectCast(form.Invoke(Function() Thread.CurrentThread), Thread)
+        Dim current As MenuItem = DirectCast(GetType(TelvaVia).GetField("_curAppCtxMI", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(tray), MenuItem)
+        formOpen.Invoke(Sub() current.MenuItems(0).MenuItems(0).PerformClick())
+        Assert.True(appThread.Join(30000))
         Assert.Contains("shutdown session=", requests.ToString())
-        Assert.NotNull(waitFor(Function() If(Application.OpenForms.Cast(Of Form)().Contains(form), Nothing, "")))
+        Assert.True(trayThread.IsAlive)
+        Assert.Equal(0, DirectCast(formOpen.Invoke(Function() current.MenuItems.Count), Integer))
     End Sub
 
     <Fact>
@@ -135,6 +153,19 @@ Public Class ClientAppTest
         server = New TALRORAStubServer(URL)
         server.Start()
         onUI(form, "greet", Sub(c) c.BeginInvoke(Sub() DirectCast(c, Button).PerformClick()))
+        Assert.StartsWith(org.talrora.client.XClientResx.getString("sess-not-found"), messageBoxText())
+        Assert.True(exited.WaitOne(30000))
+    End Sub
+
+    <Fact>
+    Public Sub RestartedServerUnderTheClockShowsUnknownSession()
+        start(HELLO, Nothing)
+        Dim form As Form = openForm("Form")
+        onUI(form, "clock", Sub(c) DirectCast(c, Button).PerformClick())
+        Assert.NotNull(waitFor(Function() If(controlText(form, "polls") = "Polls: 1", "", Nothing)))
+        server.Stop()
+        server = New TALRORAStubServer(URL)
+        server.Start()
         Assert.StartsWith(org.talrora.client.XClientResx.getString("sess-not-found"), messageBoxText())
         Assert.True(exited.WaitOne(30000))
     End Sub

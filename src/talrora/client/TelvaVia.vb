@@ -268,6 +268,9 @@ Public Class TelvaVia
 		' Disposing the icon first takes it off the tray before the loop ends.
 		talroraNotify.Dispose()
 		System.Windows.Forms.Application.Exit()
+		' Application.Exit gives up when a form cancels its closing, as FormOpen and FormOpenURL
+		' always do, and under Mono it ends no other thread's loop; so the process is ended here.
+		System.Environment.Exit(0)
 	End Sub
 
 	Private Sub talroraNotify_DoubleClick(ByVal sender As Object, ByVal e As EventArgs) Handles talroraNotify.DoubleClick

@@ -27,8 +27,9 @@ Namespace talrora.client
 
 		Private uiThread As Thread = Nothing
 		''' <summary>
-		''' Holds the EventResponse, StatusResponse and "shutdown" items queued from callback
-		''' threads and other callers. It is only read or written while holding its SyncRoot lock.
+		''' Holds the EventResponse, StatusResponse and "shutdown" items, and the exceptions of
+		''' failed asynchronous requests, queued from callback threads and other callers. It is
+		''' only read or written while holding its SyncRoot lock.
 		''' </summary>
 		Private uiThreadWorkList As New ArrayList()
 		''' <summary>
@@ -36,6 +37,10 @@ Namespace talrora.client
 		''' thread.
 		''' </summary>
 		Private uiTimer As New System.Windows.Forms.Timer()
+		''' <summary>
+		''' The context of the UI thread's message loop; stopRun gives it a main form.
+		''' </summary>
+		Private uiContext As New ApplicationContext()
 
 		''' <summary>
 		''' Status polling period in milliseconds. A value of -1 means the monitor is off, and any
@@ -91,7 +96,7 @@ Namespace talrora.client
             ' When startup fails, no message loop is started, so AppExit is raised here instead of
             ' through stopRun.
             If startup() Then
-                Application.Run()
+                Application.Run(uiContext)
             Else
                 RaiseEvent AppExit(Me, Nothing)
             End If
@@ -122,6 +127,12 @@ Namespace talrora.client
             End If
 
             RaiseEvent AppExit(Me, Nothing)
+            ' Mono posts the quit message of a loop without a main form to the first UI thread,
+            ' which ends the tray's loop instead of this one. A main form with a window that is
+            ' never shown outlives ExitThread and takes the message to this thread.
+            Dim quitForm As New Form()
+            Dim quitWindow As IntPtr = quitForm.Handle
+            uiContext.MainForm = quitForm
             Application.ExitThread()
         End Sub
 #End Region
@@ -233,16 +244,15 @@ Namespace talrora.client
 
         ''' <summary>
         ''' Runs on a callback thread, not the UI thread. It only stores the session in the
-        ''' "talrora:session" thread data slot for code on this thread and queues the response for the
-        ''' UI thread.
+        ''' "talrora:session" thread data slot for code on this thread and queues the response, or
+        ''' its failure, for the UI thread.
         ''' </summary>
         Private Sub sendEventCallback(ByVal ar As IAsyncResult)
             Dim slot As LocalDataStoreSlot = Thread.GetNamedDataSlot("talrora:session")
             Thread.SetData(slot, session)
 
             'get response and queue it to the UI thread worklist
-            Dim res As EventResponse = ws.EndsendEvent(ar)
-            addTask(res)
+            addTaskResult(AddressOf ws.EndsendEvent, ar)
         End Sub
 
 #Region "Status monitor"
@@ -281,8 +291,7 @@ Namespace talrora.client
             Thread.SetData(slot, session)
 
             'get response and queue it to the UI thread worklist
-            Dim res As StatusResponse = ws.EndcheckStatus(ar)
-            addTask(res)
+            addTaskResult(AddressOf ws.EndcheckStatus, ar)
         End Sub
 #End Region
 
@@ -626,6 +635,18 @@ Namespace talrora.client
         End Sub
 
         ''' <summary>
+        ''' Queues what endRequest gives for ar, or the exception it throws: uncaught on a callback
+        ''' thread that would end the whole process, so the UI thread reports it instead.
+        ''' </summary>
+        Private Sub addTaskResult(ByVal endRequest As Func(Of IAsyncResult, Object), ByVal ar As IAsyncResult)
+            Try
+                addTask(endRequest(ar))
+            Catch ex As Exception
+                addTask(ex)
+            End Try
+        End Sub
+
+        ''' <summary>
         ''' Runs on the UI thread every UI_TIMER_INTERVAL. A due status check is sent first, then at
         ''' most one queued item is processed, so a backlog of n items takes n ticks to drain.
         ''' </summary>
@@ -686,6 +707,9 @@ Namespace talrora.client
 
                     ElseIf TypeOf task Is String AndAlso CType(task, String) = "shutdown" Then
                         stopRun(True)
+
+                    ElseIf TypeOf task Is Exception Then
+                        Throw CType(task, Exception)
                     End If
                 End If
 
