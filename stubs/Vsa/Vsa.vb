@@ -74,8 +74,6 @@ Namespace Microsoft.Vsa
 
         Private mName As String
         Private mType As VsaItemType
-        Private mAssemblyName As String
-        Private mTypeString As String
 
         Public Sub New(ByVal name As String, ByVal itemType As VsaItemType)
             mName = name
@@ -95,22 +93,7 @@ Namespace Microsoft.Vsa
         End Property
 
         Public Property AssemblyName() As String Implements IVsaReferenceItem.AssemblyName
-            Get
-                Return mAssemblyName
-            End Get
-            Set(ByVal value As String)
-                mAssemblyName = value
-            End Set
-        End Property
-
         Public Property TypeString() As String Implements IVsaGlobalItem.TypeString
-            Get
-                Return mTypeString
-            End Get
-            Set(ByVal value As String)
-                mTypeString = value
-            End Set
-        End Property
     End Class
 
     ''' <summary>
@@ -152,50 +135,15 @@ Namespace Microsoft.Vsa
     Public MustInherit Class VsaEngineBase
         Implements IVsaEngine
 
-        Private mRootMoniker As String
-        Private mSite As IVsaSite
-        Private mRootNamespace As String
-        Private mName As String
         Private mItems As VsaItems
         Friend mIsDirty As Boolean
         Private mIsRunning As Boolean
         Public ReadOnly globals As New Hashtable()
 
         Public Property RootMoniker() As String Implements IVsaEngine.RootMoniker
-            Get
-                Return mRootMoniker
-            End Get
-            Set(ByVal value As String)
-                mRootMoniker = value
-            End Set
-        End Property
-
         Public Property Site() As IVsaSite Implements IVsaEngine.Site
-            Get
-                Return mSite
-            End Get
-            Set(ByVal value As IVsaSite)
-                mSite = value
-            End Set
-        End Property
-
         Public Property RootNamespace() As String Implements IVsaEngine.RootNamespace
-            Get
-                Return mRootNamespace
-            End Get
-            Set(ByVal value As String)
-                mRootNamespace = value
-            End Set
-        End Property
-
         Public Property Name() As String Implements IVsaEngine.Name
-            Get
-                Return mName
-            End Get
-            Set(ByVal value As String)
-                mName = value
-            End Set
-        End Property
 
         Public ReadOnly Property Items() As IVsaItems Implements IVsaEngine.Items
             Get
@@ -216,7 +164,7 @@ Namespace Microsoft.Vsa
         End Property
 
         Public Sub InitNew() Implements IVsaEngine.InitNew
-            If mSite Is Nothing Then
+            If Site Is Nothing Then
                 Throw New VsaException("The site must be set before InitNew.")
             End If
             mItems = New VsaItems(Me)
@@ -238,7 +186,7 @@ Namespace Microsoft.Vsa
             End If
             For Each item As VsaItem In mItems.table.Values
                 If item.ItemType = VsaItemType.AppGlobal Then
-                    globals(item.Name) = mSite.GetGlobalInstance(item.Name)
+                    globals(item.Name) = Site.GetGlobalInstance(item.Name)
                 End If
             Next
             mIsRunning = True
