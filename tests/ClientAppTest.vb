@@ -111,6 +111,20 @@ Public Class ClientAppTest
         terminate(client)
     End Sub
 
+    <Fact>
+    Public Sub ScriptButtonChangesTheFormOnTheClientAlone()
+        Dim client As XClientApp = start(HELLO, Nothing)
+        Dim form As Form = openForm("Form")
+        onUI(form, "name", Sub(c) c.Text = "bob")
+        ' The click does something once the client has compiled the script.
+        Assert.NotNull(waitFor(Function()
+                                   onUI(form, "upper", Sub(c) DirectCast(c, Button).PerformClick())
+                                   Return If(controlText(form, "name") = "BOB", "", Nothing)
+                               End Function))
+        Assert.DoesNotContain("event session=", requests.ToString())
+        terminate(client)
+    End Sub
+
     ''' <summary>
     ''' The tray runs on its own thread as Main runs it, and opens the application from its Open
     ''' application window; Terminate is clicked in its Current applications submenu.

@@ -1,7 +1,8 @@
 ' STAND-IN: a small replacement for a TALRORA server, for trying and testing the client on this
 ' machine. It listens on localhost only and serves one application, ...:HelloWorldApp: a form
-' that greets the name typed in it, shows its startup parameters, and runs a clock through the
-' client's status monitor. Every answer is computed from the request.
+' that greets the name typed in it, shows its startup parameters, runs a clock through the
+' client's status monitor, and upper-cases the name through a Visual Basic script that runs on the
+' client alone. Every answer is computed from the request.
 Imports System.IO
 Imports System.Net
 Imports System.Security
@@ -17,6 +18,15 @@ Namespace talrora.stubs
         Public Const DEFAULT_URL As String = "http://localhost:8080/talrora/srv/xupws/TALRORASrv.asmx"
         Const NS As String = "http://www.bralano.org/2004/02/talrora"
         Const SOAP_NS As String = "http://schemas.xmlsoap.org/soap/envelope/"
+        ''' <summary>
+        ''' The upper button's script: it finds the form by its id and upper-cases the name box. Its
+        ''' selector id, the script's type, differs from the ids of the components, which the
+        ''' client registers in the same engine.
+        ''' </summary>
+        Const UPPER_SCRIPT As String = "Imports System.Windows.Forms" & vbLf & "Imports org.talrora.ui" & vbLf & _
+          "Class toUpper" & vbLf & "Shared Function onClick(ByVal ev As XEvent) As XEventResult" & vbLf & _
+          "Dim name As Control = Application.OpenForms(""hello"").Controls(""name"")" & vbLf & _
+          "name.Text = name.Text.ToUpper()" & vbLf & "Return ev.newResult()" & vbLf & "End Function" & vbLf & "End Class"
 
         ''' <summary>
         ''' One running HelloWorldApp: the name last typed and the status polls since the clock
@@ -167,11 +177,14 @@ Namespace talrora.stubs
                 "<Label id='params' Location='10, 75' Size='310, 20'>Parameters: " & SecurityElement.Escape(params) & "</Label>" & _
                 "<Button id='clock' Location='10, 105' Size='80, 24'>Clock</Button>" & _
                 "<Button id='stop' Location='100, 105' Size='80, 24'>Stop</Button>" & _
+                "<Button id='upper' Location='190, 105' Size='80, 24'>Upper</Button>" & _
                 "<Label id='polls' Location='10, 140' Size='310, 20'/></Form></add>"), _
               .addEvSelectors = New SelectorElem() { _
                 New SelectorElem() With {.id = "greet", .component = "greet", .event = "Click", .updateUI = True}, _
                 New SelectorElem() With {.id = "clock", .component = "clock", .event = "Click", .asynchronous = True}, _
-                New SelectorElem() With {.id = "stop", .component = "stop", .event = "Click"}}}
+                New SelectorElem() With {.id = "stop", .component = "stop", .event = "Click"}, _
+                New SelectorElem() With {.id = "toUpper", .component = "upper", .event = "Click", _
+                  .script = New ScriptElem() With {.lang = "VisualBasic", .text = UPPER_SCRIPT}}}}
         End Function
 
         ''' <summary>

@@ -1,12 +1,20 @@
 ' STAND-IN: a plain replacement for Microsoft.Vsa and the JScript and Visual Basic script engines,
 ' which neither the net48 reference assemblies nor Mono provide. It keeps the engine's items and
-' state, and binds the global items through the site on Run. It compiles and runs no script.
+' state, and binds the global items through the site on Run. The Visual Basic engine compiles its
+' code items with Microsoft.CodeAnalysis.VisualBasic into an in-memory assembly; the JScript engine
+' compiles nothing, since no served package compiles JScript .NET.
 Imports System.Collections
+Imports System.Collections.Generic
+Imports System.IO
+Imports System.Reflection
+Imports Microsoft.CodeAnalysis
+Imports Microsoft.CodeAnalysis.VisualBasic
 
 Namespace Microsoft.Vsa
     Public Enum VsaItemType
         Reference
         AppGlobal
+        Code
     End Enum
 
     Public Enum VsaItemFlag
@@ -23,6 +31,23 @@ Namespace Microsoft.Vsa
 
     Public Interface IVsaError
     End Interface
+
+    ''' <summary>
+    ''' A compile error; ToString gives the compiler's message.
+    ''' </summary>
+    Public Class VsaError
+        Implements IVsaError
+
+        Private message As String
+
+        Public Sub New(ByVal message As String)
+            Me.message = message
+        End Sub
+
+        Public Overrides Function ToString() As String
+            Return message
+        End Function
+    End Class
 
     Public Interface IVsaSite
         Sub GetCompiledState(ByRef pe() As Byte, ByRef debugInfo() As Byte)
@@ -47,7 +72,13 @@ Namespace Microsoft.Vsa
         Property TypeString() As String
     End Interface
 
+    Public Interface IVsaCodeItem
+        Inherits IVsaItem
+        Property SourceText() As String
+    End Interface
+
     Public Interface IVsaItems
+        Default ReadOnly Property Item(ByVal name As String) As IVsaItem
         Function CreateItem(ByVal name As String, ByVal itemType As VsaItemType, ByVal itemFlag As VsaItemFlag) As IVsaItem
         Sub Remove(ByVal name As String)
     End Interface
@@ -60,6 +91,7 @@ Namespace Microsoft.Vsa
         ReadOnly Property Items() As IVsaItems
         ReadOnly Property IsDirty() As Boolean
         ReadOnly Property IsRunning() As Boolean
+        ReadOnly Property Assembly() As Assembly
         Sub InitNew()
         Function Compile() As Boolean
         Sub Run()
@@ -67,15 +99,19 @@ Namespace Microsoft.Vsa
     End Interface
 
     ''' <summary>
-    ''' One item of an engine; it serves as reference item and as global item.
+    ''' One item of an engine; it serves as reference, global and code item. Setting the source
+    ''' text makes the engine dirty.
     ''' </summary>
     Public Class VsaItem
-        Implements IVsaReferenceItem, IVsaGlobalItem
+        Implements IVsaReferenceItem, IVsaGlobalItem, IVsaCodeItem
 
+        Private engine As VsaEngineBase
         Private mName As String
         Private mType As VsaItemType
+        Private mSourceText As String
 
-        Public Sub New(ByVal name As String, ByVal itemType As VsaItemType)
+        Public Sub New(ByVal engine As VsaEngineBase, ByVal name As String, ByVal itemType As VsaItemType)
+            Me.engine = engine
             mName = name
             mType = itemType
         End Sub
@@ -94,6 +130,16 @@ Namespace Microsoft.Vsa
 
         Public Property AssemblyName() As String Implements IVsaReferenceItem.AssemblyName
         Public Property TypeString() As String Implements IVsaGlobalItem.TypeString
+
+        Public Property SourceText() As String Implements IVsaCodeItem.SourceText
+            Get
+                Return mSourceText
+            End Get
+            Set(ByVal value As String)
+                mSourceText = value
+                engine.mIsDirty = True
+            End Set
+        End Property
     End Class
 
     ''' <summary>
@@ -113,11 +159,20 @@ Namespace Microsoft.Vsa
             If table.Contains(name) Then
                 Throw New VsaException("Item already exists: " & name)
             End If
-            Dim item As New VsaItem(name, itemType)
+            Dim item As New VsaItem(engine, name, itemType)
             table(name) = item
             engine.mIsDirty = True
             Return item
         End Function
+
+        Default Public ReadOnly Property Item(ByVal name As String) As IVsaItem Implements IVsaItems.Item
+            Get
+                If Not table.Contains(name) Then
+                    Throw New VsaException("No such item: " & name)
+                End If
+                Return DirectCast(table(name), IVsaItem)
+            End Get
+        End Property
 
         Public Sub Remove(ByVal name As String) Implements IVsaItems.Remove
             If Not table.Contains(name) Then
@@ -129,15 +184,17 @@ Namespace Microsoft.Vsa
     End Class
 
     ''' <summary>
-    ''' The state both engines share: Compile clears IsDirty, Run asks the site for each global
-    ''' item's instance and sets IsRunning, Reset clears it and the bound instances.
+    ''' The state both engines share: Compile clears IsDirty and gives whether compileItems made an
+    ''' assembly, Run asks the site for each global item's instance and sets IsRunning, Reset
+    ''' clears it and the bound instances.
     ''' </summary>
     Public MustInherit Class VsaEngineBase
         Implements IVsaEngine
 
-        Private mItems As VsaItems
+        Friend mItems As VsaItems
         Friend mIsDirty As Boolean
         Private mIsRunning As Boolean
+        Private mAssembly As Assembly
         Public ReadOnly globals As New Hashtable()
 
         Public Property RootMoniker() As String Implements IVsaEngine.RootMoniker
@@ -163,6 +220,12 @@ Namespace Microsoft.Vsa
             End Get
         End Property
 
+        Public ReadOnly Property Assembly() As Assembly Implements IVsaEngine.Assembly
+            Get
+                Return mAssembly
+            End Get
+        End Property
+
         Public Sub InitNew() Implements IVsaEngine.InitNew
             If Site Is Nothing Then
                 Throw New VsaException("The site must be set before InitNew.")
@@ -176,8 +239,16 @@ Namespace Microsoft.Vsa
             If mIsRunning Then
                 Throw New VsaException("The engine is running.")
             End If
+            mAssembly = compileItems()
             mIsDirty = False
-            Return True
+            Return mAssembly IsNot Nothing
+        End Function
+
+        ''' <summary>
+        ''' The code items compiled into one assembly, or Nothing when they do not compile.
+        ''' </summary>
+        Protected Overridable Function compileItems() As Assembly
+            Return Nothing
         End Function
 
         Public Sub Run() Implements IVsaEngine.Run
@@ -200,6 +271,9 @@ Namespace Microsoft.Vsa
 End Namespace
 
 Namespace Microsoft.JScript.Vsa
+    ''' <summary>
+    ''' Compiles nothing: Compile gives False, so a JScript selector runs nothing.
+    ''' </summary>
     Public Class VsaEngine
         Inherits Microsoft.Vsa.VsaEngineBase
     End Class
@@ -208,5 +282,39 @@ End Namespace
 Namespace Microsoft.VisualBasic.Vsa
     Public Class VsaEngine
         Inherits Microsoft.Vsa.VsaEngineBase
+
+        ''' <summary>
+        ''' Compiles the code items, under the engine's root namespace, against the reference
+        ''' items whose files exist and the assemblies loaded in the process. Each error goes to
+        ''' the site until it answers False.
+        ''' </summary>
+        Protected Overrides Function compileItems() As Assembly
+            Dim trees As New List(Of SyntaxTree)()
+            Dim refs As New List(Of MetadataReference)()
+            For Each item As Microsoft.Vsa.VsaItem In mItems.table.Values
+                If item.ItemType = Microsoft.Vsa.VsaItemType.Code Then
+                    trees.Add(VisualBasicSyntaxTree.ParseText(If(item.SourceText, ""), path:=item.Name))
+                ElseIf item.ItemType = Microsoft.Vsa.VsaItemType.Reference AndAlso File.Exists(item.AssemblyName) Then
+                    refs.Add(MetadataReference.CreateFromFile(item.AssemblyName))
+                End If
+            Next
+            For Each loaded As Assembly In AppDomain.CurrentDomain.GetAssemblies()
+                If Not loaded.IsDynamic AndAlso loaded.Location <> "" Then
+                    refs.Add(MetadataReference.CreateFromFile(loaded.Location))
+                End If
+            Next
+            Dim options As New VisualBasicCompilationOptions(OutputKind.DynamicallyLinkedLibrary, rootNamespace:=RootNamespace)
+            Dim pe As New MemoryStream()
+            Dim result As Emit.EmitResult = VisualBasicCompilation.Create(Name, trees, refs, options).Emit(pe)
+            For Each d As Diagnostic In result.Diagnostics
+                If d.Severity = DiagnosticSeverity.Error AndAlso Not Site.OnCompilerError(New Microsoft.Vsa.VsaError(d.ToString())) Then
+                    Exit For
+                End If
+            Next
+            If Not result.Success Then
+                Return Nothing
+            End If
+            Return Assembly.Load(pe.ToArray())
+        End Function
     End Class
 End Namespace

@@ -204,7 +204,15 @@ Public Class XScriptHost
 		If Not initialized Then
 			initHost()
 		End If
+		' The script becomes a code item named after the selector, recorded in its language's table.
 		SyncLock engine
+			If engine.IsRunning Then
+				engine.Reset()
+			End If
+			Dim codeItem As IVsaCodeItem = DirectCast(engine.Items.CreateItem(selectorId, VsaItemType.Code, VsaItemFlag.None), IVsaCodeItem)
+			codeItem.SourceText = script
+			Dim scriptTbl As Hashtable = If(engine Is jsEngine, jsScriptTbl, vbsScriptTbl)
+			scriptTbl(selectorId) = script
 		End SyncLock
 	End Sub
 
@@ -217,6 +225,12 @@ Public Class XScriptHost
 			engine = vbsEngine
 		End If
 		SyncLock engine
+			If engine.IsRunning Then
+				engine.Reset()
+			End If
+			DirectCast(engine.Items.Item(selectorId), IVsaCodeItem).SourceText = script
+			Dim scriptTbl As Hashtable = If(engine Is jsEngine, jsScriptTbl, vbsScriptTbl)
+			scriptTbl(selectorId) = script
 		End SyncLock
 	End Sub
 
@@ -228,6 +242,12 @@ Public Class XScriptHost
 			engine = vbsEngine
 		End If
 		SyncLock engine
+			If engine.IsRunning Then
+				engine.Reset()
+			End If
+			engine.Items.Remove(selectorId)
+			Dim scriptTbl As Hashtable = If(engine Is jsEngine, jsScriptTbl, vbsScriptTbl)
+			scriptTbl.Remove(selectorId)
 		End SyncLock
 	End Sub
 
@@ -239,6 +259,11 @@ Public Class XScriptHost
 		compileSignal.Set()
 	End Sub
 
+	''' <summary>
+	''' Calls on&lt;Event&gt;(ev) of the script's type, RootNamespace.selectorId, in the engine's
+	''' compiled assembly and gives back its result. Nothing while the engine is not running
+	''' (compile pending or failed) or when the script has no such method.
+	''' </summary>
 	Public Function execScript(ByVal selectorId As String, ByVal ev As XEvent) As XEventResult
 		Dim engine As IVsaEngine = Nothing
 		If jsScriptTbl IsNot Nothing AndAlso jsScriptTbl.Contains(selectorId) Then
@@ -247,6 +272,16 @@ Public Class XScriptHost
 			engine = vbsEngine
 		End If
 		SyncLock engine
+			If engine.IsRunning Then
+				Dim scriptType As Type = engine.Assembly.GetType(engine.RootNamespace & "." & selectorId)
+				Dim method As Reflection.MethodInfo = Nothing
+				If scriptType IsNot Nothing Then
+					method = scriptType.GetMethod("on" & ev.selector.event)
+				End If
+				If method IsNot Nothing Then
+					Return DirectCast(method.Invoke(If(method.IsStatic, Nothing, Activator.CreateInstance(scriptType)), New Object() {ev}), XEventResult)
+				End If
+			End If
 		End SyncLock
 		Return Nothing
 	End Function
