@@ -159,14 +159,16 @@ Public Class ClientAppTest
         Assert.True(exited.WaitOne(30000))
     End Sub
 
-    <Fact>
-    Public Sub RestartedServerShowsUnknownSession()
+    <Theory>
+    <InlineData("greet")>
+    <InlineData("clock")>
+    Public Sub RestartedServerShowsUnknownSession(ByVal button As String)
         start(HELLO, Nothing)
         Dim form As Form = openForm("Form")
         server.Stop()
         server = New TALRORAStubServer(URL)
         server.Start()
-        onUI(form, "greet", Sub(c) c.BeginInvoke(Sub() DirectCast(c, Button).PerformClick()))
+        onUI(form, button, Sub(c) c.BeginInvoke(Sub() DirectCast(c, Button).PerformClick()))
         Assert.StartsWith(org.talrora.client.XClientResx.getString("sess-not-found"), messageBoxText())
         Assert.True(exited.WaitOne(30000))
     End Sub

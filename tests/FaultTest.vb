@@ -38,4 +38,9 @@ Public Class FaultTest
         Assert.Null(XFrameworkException.createInstance(fault("NoSuchException", NS, "")))
         Assert.Null(XFrameworkException.createInstance(fault("XQName", NS, "")))
     End Sub
+
+    <Fact>
+    Public Sub MissingResourceIsAConfigError()
+        Assert.Throws(Of XConfigErrorException)(Function() org.talrora.client.XClientResx.getString("no-such-label"))
+    End Sub
 End Class

@@ -35,6 +35,10 @@ Public Class ScriptHostTest
         host.compile()
         Assert.Equal("one", run(host, "a"))
 
+        Dim shown As New XComponent("shown") With {.control = New Label()}
+        host.exposeComponent(shown)
+        host.exposeComponent(shown)
+
         host.updateScript("a", script("a", "two"))
         host.compile()
         Assert.Equal("two", run(host, "a"))
@@ -51,5 +55,14 @@ Public Class ScriptHostTest
         host.updateScript("c", script("c", "c"))
         host.compile()
         Assert.Equal("c", run(host, "c"))
+    End Sub
+
+    <Fact>
+    Public Sub JavaScriptSelectorsWithoutAVisualBasicEngine()
+        Dim host As New XScriptHost(New XUserSession())
+        host.addScript("j", "function onClick(ev) {}", "JavaScript")
+        host.updateScript("j", "function onClick(ev) { return ev; }")
+        Assert.Null(host.execScript("j", ev))
+        host.removeScript("j")
     End Sub
 End Class

@@ -214,6 +214,7 @@ namespace bralano.client
         fOpen.Invoke(new RemoveApplicationDele(AddressOf Me.removeApplication), new Object() {app})
       else
         'Close all notifyIcon and exit application
+        Me.talroraNotify.Dispose()
         Application.Exit()
       end if
     end sub

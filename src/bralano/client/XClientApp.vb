@@ -20,8 +20,9 @@ Namespace bralano.client
         Private scriptHost As XScriptHost = Nothing
         Private uiThread As Thread = Nothing
         ''' <summary>
-        ''' Holds EventResponse and StatusResponse objects from worker-thread callbacks and the
-        ''' "shutdown" string. UITimer_Tick consumes the items in FIFO order on the ui thread.
+        ''' Holds EventResponse and StatusResponse objects, or the exceptions of failed requests,
+        ''' from worker-thread callbacks and the "shutdown" string. UITimer_Tick consumes the items
+        ''' in FIFO order on the ui thread.
         ''' </summary>
         Private uiThreadWorkList As New ArrayList
         Private uiTimer As New System.Windows.Forms.Timer
@@ -96,15 +97,21 @@ Namespace bralano.client
 
         ''' <summary>
         ''' This runs on a thread-pool thread, not the ui thread, so it does not touch controls. The
-        ''' response is only queued for UITimer_Tick to apply.
+        ''' response, or its failure, is only queued for UITimer_Tick to apply.
         ''' </summary>
         Private Sub checkStatusCallback(ByVal ar As IAsyncResult)
             ' reestablish the current session using thread-local storage
             Dim slot As LocalDataStoreSlot = Thread.GetNamedDataSlot("talrora:session")
             Thread.SetData(slot, Me.session)
-            Dim res As StatusResponse = Me.ws.EndcheckStatus(ar)
-            ' place the response message inside the ui-thread work list
-            Me.addTask(res)
+            ' A failed request is queued as its exception, which UITimer_Tick reports; thrown
+            ' here it would end the process.
+            Try
+                Dim res As StatusResponse = Me.ws.EndcheckStatus(ar)
+                ' place the response message inside the ui-thread work list
+                Me.addTask(res)
+            Catch ex As Exception
+                Me.addTask(ex)
+            End Try
         End Sub
 
         Private Sub handleSoapException(ByVal ex As System.Web.Services.Protocols.SoapException)
@@ -189,7 +196,7 @@ Namespace bralano.client
                 If TypeOf fex Is XUIErrorException Then
                     Dim uiex As XUIErrorException = CType(fex, XUIErrorException)
                     If TypeOf uiex Is XUnsupportedUIException Then
-                        Dim usex As XUnsupportedUIException = CType(uiex.detailException, XUnsupportedUIException)
+                        Dim usex As XUnsupportedUIException = CType(uiex, XUnsupportedUIException)
                         If (usex.attr Is Nothing) Then
                             MessageBox.Show((XClientResx.getString("unsupported-ui") + ControlChars.Cr) & "Component ID: " & usex.element, "Error", MessageBoxButtons.OK, MessageBoxIcon.Hand)
                         Else
@@ -376,9 +383,14 @@ Namespace bralano.client
             ' reestablish the current session using thread-local storage
             Dim slot As LocalDataStoreSlot = Thread.GetNamedDataSlot("talrora:session")
             Thread.SetData(slot, Me.session)
-            Dim eres As EventResponse = Me.ws.EndsendEvent(ar)
-            ' place the response message inside the ui-thread work list
-            Me.addTask(eres)
+            ' A failure is queued as in checkStatusCallback.
+            Try
+                Dim eres As EventResponse = Me.ws.EndsendEvent(ar)
+                ' place the response message inside the ui-thread work list
+                Me.addTask(eres)
+            Catch ex As Exception
+                Me.addTask(ex)
+            End Try
         End Sub
 
         ''' <summary>
@@ -551,6 +563,8 @@ Namespace bralano.client
                         If CType(task, String) = "shutdown" Then
                             stopRun(True)
                         End If
+                    ElseIf TypeOf task Is Exception Then
+                        Throw CType(task, Exception)
                     End If
                 End If
             Catch se As System.Web.Services.Protocols.SoapException

@@ -36,7 +36,10 @@ Namespace bralano.client
       ' Any failure in the lookup is logged and rethrown as XConfigErrorException with the
       ' original exception inside, so callers only ever see that one type from this method.
       try
-        return resMgr.GetString(label)
+        dim value as String = resMgr.GetString(label)
+        ' GetString gives nothing for a label missing from the resources.
+        if value is nothing then throw new MissingManifestResourceException(label)
+        return value
       catch ex as Exception
         ' The label is written to the log here because the thrown message does not carry it.
         XSysLog.writeLn(TraceLevel.Error, "Failed to retrieve resource: " & label)

@@ -86,6 +86,8 @@ namespace bralano.client
       ' The initialized property reads this field, which keeps initHost from starting a second
       ' thread.
       Me.compilerThread = new Thread(new ThreadStart(AddressOf Me.compileScriptsMethod))
+      ' A background thread, so its endless loop does not keep the process alive.
+      Me.compilerThread.IsBackground = true
       Me.compilerThread.Start()
     end sub
 
@@ -97,22 +99,24 @@ namespace bralano.client
       
       'Initialize scriptele's table
       Me.jsScriptTbl = new Hashtable()
-      Me.jsEngine = new Microsoft.JScript.Vsa.VsaEngine()
-      Me.jsEngine.RootMoniker = "org.talrora://jsEngine"
+      ' Set up in a local and published last, since the compiler thread reads the field
+      ' without waiting for this.
+      dim engine as IVsaEngine = new Microsoft.JScript.Vsa.VsaEngine()
+      engine.RootMoniker = "org.talrora://jsEngine"
       ' RootMoniker and Site are assigned before InitNew, which the engine needs; RootNamespace
       ' and Name follow it.
-      Me.jsEngine.Site = new XJScriptSite(Me.sess)
-      Me.jsEngine.InitNew()
-      Me.jsEngine.RootNamespace = "org.bralano.client"
-      Me.jsEngine.Name = "talroraJSEngine"
+      engine.Site = new XJScriptSite(Me.sess)
+      engine.InitNew()
+      engine.RootNamespace = "org.bralano.client"
+      engine.Name = "talroraJSEngine"
       
       'Add References
       dim referenceItem as IVsaReferenceItem = _
-          ctype(Me.jsEngine.Items.CreateItem(AppDomain.CurrentDomain.BaseDirectory & "base.dll", _
+          ctype(engine.Items.CreateItem(AppDomain.CurrentDomain.BaseDirectory & "base.dll", _
           VsaItemType.Reference, VsaItemFlag.None), IVsaReferenceItem)
       referenceItem.AssemblyName = AppDomain.CurrentDomain.BaseDirectory & "base.dll"
       referenceItem = _
-          ctype(Me.jsEngine.Items.CreateItem(AppDomain.CurrentDomain.BaseDirectory & "sul.dll", _
+          ctype(engine.Items.CreateItem(AppDomain.CurrentDomain.BaseDirectory & "sul.dll", _
           VsaItemType.Reference, VsaItemFlag.None), IVsaReferenceItem)
       referenceItem.AssemblyName = AppDomain.CurrentDomain.BaseDirectory & "sul.dll"
 
@@ -121,8 +125,9 @@ namespace bralano.client
       ' Components exposed before this engine existed are declared now, so scripts see the same
       ' globals whichever engine is created first.
       for each dEntry in Me.exposedComps
-        addGlobalItem(ctype(dEntry.Value, XComponent), Me.jsEngine)
+        addGlobalItem(ctype(dEntry.Value, XComponent), engine)
       next
+      Me.jsEngine = engine
         
     end sub
 
@@ -134,20 +139,21 @@ namespace bralano.client
       
       'Initialize scriptele's table
       Me.vbsScriptTbl = new Hashtable()
-      Me.vbsEngine = new Microsoft.VisualBasic.Vsa.VsaEngine()
-      Me.vbsEngine.RootMoniker = "org.talrora://vbsEngine"
-      Me.vbsEngine.Site = new XVBScriptSite(Me.sess)
-      Me.vbsEngine.InitNew()
-      Me.vbsEngine.RootNamespace = "org.bralano.client"
-      Me.vbsEngine.Name = "talroraVBSEngine"
+      ' Published last, as in initJSEngine.
+      dim engine as IVsaEngine = new Microsoft.VisualBasic.Vsa.VsaEngine()
+      engine.RootMoniker = "org.talrora://vbsEngine"
+      engine.Site = new XVBScriptSite(Me.sess)
+      engine.InitNew()
+      engine.RootNamespace = "org.bralano.client"
+      engine.Name = "talroraVBSEngine"
       
       'Add References
       dim referenceItem as IVsaReferenceItem = _
-          ctype(Me.vbsEngine.Items.CreateItem("base.dll", _
+          ctype(engine.Items.CreateItem("base.dll", _
           VsaItemType.Reference, VsaItemFlag.None), IVsaReferenceItem)
       referenceItem.AssemblyName = "base.dll"
       referenceItem = _
-          ctype(Me.vbsEngine.Items.CreateItem("sul.dll", _
+          ctype(engine.Items.CreateItem("sul.dll", _
           VsaItemType.Reference, VsaItemFlag.None), IVsaReferenceItem)
       referenceItem.AssemblyName = "sul.dll"
 
@@ -155,8 +161,9 @@ namespace bralano.client
       dim dEntry as DictionaryEntry
       ' This is the same replay as for the JScript engine.
       for each dEntry in Me.exposedComps
-        addGlobalItem(ctype(dEntry.Value, XComponent), Me.vbsEngine)
+        addGlobalItem(ctype(dEntry.Value, XComponent), engine)
       next
+      Me.vbsEngine = engine
         
     end sub
 
@@ -241,8 +248,12 @@ namespace bralano.client
     public sub exposeComponent(comp as XComponent)
       ' comp.id must be non-empty, since its first character is read. Ids starting with "_" are
       ' not made globals, but their children are still visited. Re-exposing an id replaces its
-      ' table entry.
+      ' table entry and its engine items.
       if comp.id.chars(0) <> "_"c then
+        if Me.exposedComps.Contains(comp.id) then
+          if not (jsEngine is nothing) then removeGlobalItem(comp, jsEngine)
+          if not (vbsEngine is nothing) then removeGlobalItem(comp, vbsEngine)
+        end if
         'Expose component in table
         Me.exposedComps(comp.id) = comp
         'Add component as a global variable

@@ -12,6 +12,10 @@ Public Class TelvaVia
 	Private mMultiApp As Boolean
 	Private apps As ArrayList = Nothing
 
+	''' <summary>
+	''' Made where the icon is, on the main thread, to run the exit there.
+	''' </summary>
+	Private trayContext As New WindowsFormsSynchronizationContext()
 	Private fOpen As FormOpen = Nothing
 	Private fOpenUrl As FormOpenURL = Nothing
     Private fAbout As FormAbout = Nothing
@@ -155,11 +159,10 @@ Public Class TelvaVia
 			' completes.
 			fOpen.Invoke(New RemoveApplicationDele(AddressOf removeApplication), New Object() {app})
 		Else
-			' No more applications running, exit the application
+			' No more applications running, exit the application as the exit menu does, on the
+			' thread that owns the icon, so that disposing it takes it off the tray.
+			trayContext.Post(Sub(state) exitCtxMI_Click(Me, EventArgs.Empty), Nothing)
 			System.Windows.Forms.Application.Exit()
-			' Under Mono, Application.Exit ends only the calling thread's message loop, and this
-			' runs on the application's thread, so the process is ended here.
-			System.Environment.Exit(0)
 		End If
 	End Sub
 

@@ -26,7 +26,12 @@ Namespace talrora.client
         ''' </summary>
         Public Shared Function getString(ByVal label As String) As String
             Try
-                Return resMgr.GetString(label)
+                Dim value As String = resMgr.GetString(label)
+                If value Is Nothing Then
+                    ' GetString gives Nothing for a label missing from the resources.
+                    Throw New MissingManifestResourceException(label)
+                End If
+                Return value
             Catch ex As Exception
                 XSysLog.writeLn(TraceLevel.Error, "Failed to retrieve resource: " & label)
                 Throw New XConfigErrorException("Failed to retrieve resource.", ex)

@@ -47,39 +47,44 @@ Public Class XScriptHost
 
 	Private Sub initJSEngine()
 		jsScriptTbl = New Hashtable()
-		jsEngine = New Microsoft.JScript.Vsa.VsaEngine()
-		jsEngine.RootMoniker = "org.talrora://jsEngine"
-		jsEngine.Site = New XJScriptSite(sess)
-		jsEngine.InitNew()
-		jsEngine.RootNamespace = "org.talrora.client"
-		jsEngine.Name = "talroraJSEngine"
+		' Set up in a local and published last, since the compiler thread reads the field
+		' without waiting for this.
+		Dim engine As IVsaEngine = New Microsoft.JScript.Vsa.VsaEngine()
+		engine.RootMoniker = "org.talrora://jsEngine"
+		engine.Site = New XJScriptSite(sess)
+		engine.InitNew()
+		engine.RootNamespace = "org.talrora.client"
+		engine.Name = "talroraJSEngine"
 		' JScript references are given as full paths under the application base directory.
-		Dim refItem As IVsaReferenceItem = DirectCast(jsEngine.Items.CreateItem(AppDomain.CurrentDomain.BaseDirectory & "base.dll", VsaItemType.Reference, VsaItemFlag.None), IVsaReferenceItem)
+		Dim refItem As IVsaReferenceItem = DirectCast(engine.Items.CreateItem(AppDomain.CurrentDomain.BaseDirectory & "base.dll", VsaItemType.Reference, VsaItemFlag.None), IVsaReferenceItem)
 		refItem.AssemblyName = AppDomain.CurrentDomain.BaseDirectory & "base.dll"
-		refItem = DirectCast(jsEngine.Items.CreateItem(AppDomain.CurrentDomain.BaseDirectory & "sul.dll", VsaItemType.Reference, VsaItemFlag.None), IVsaReferenceItem)
+		refItem = DirectCast(engine.Items.CreateItem(AppDomain.CurrentDomain.BaseDirectory & "sul.dll", VsaItemType.Reference, VsaItemFlag.None), IVsaReferenceItem)
 		refItem.AssemblyName = AppDomain.CurrentDomain.BaseDirectory & "sul.dll"
 		' Components exposed before this engine existed are registered here, so exposing may
 		' happen before or after the first script is added.
 		For Each entry As DictionaryEntry In exposedComps
-			addGlobalItem(DirectCast(entry.Value, XComponent), jsEngine)
+			addGlobalItem(DirectCast(entry.Value, XComponent), engine)
 		Next
+		jsEngine = engine
 	End Sub
 
 	Private Sub initVBSEngine()
 		vbsScriptTbl = New Hashtable()
-		vbsEngine = New Microsoft.VisualBasic.Vsa.VsaEngine()
-		vbsEngine.RootMoniker = "org.talrora://vbsEngine"
-		vbsEngine.Site = New XVBScriptSite(sess)
-		vbsEngine.InitNew()
-		vbsEngine.RootNamespace = "org.talrora.client"
-		vbsEngine.Name = "talroraVBSEngine"
-		Dim refItem As IVsaReferenceItem = DirectCast(vbsEngine.Items.CreateItem("base.dll", VsaItemType.Reference, VsaItemFlag.None), IVsaReferenceItem)
+		' Published last, as in initJSEngine.
+		Dim engine As IVsaEngine = New Microsoft.VisualBasic.Vsa.VsaEngine()
+		engine.RootMoniker = "org.talrora://vbsEngine"
+		engine.Site = New XVBScriptSite(sess)
+		engine.InitNew()
+		engine.RootNamespace = "org.talrora.client"
+		engine.Name = "talroraVBSEngine"
+		Dim refItem As IVsaReferenceItem = DirectCast(engine.Items.CreateItem("base.dll", VsaItemType.Reference, VsaItemFlag.None), IVsaReferenceItem)
 		refItem.AssemblyName = "base.dll"
-		refItem = DirectCast(vbsEngine.Items.CreateItem("sul.dll", VsaItemType.Reference, VsaItemFlag.None), IVsaReferenceItem)
+		refItem = DirectCast(engine.Items.CreateItem("sul.dll", VsaItemType.Reference, VsaItemFlag.None), IVsaReferenceItem)
 		refItem.AssemblyName = "sul.dll"
 		For Each entry As DictionaryEntry In exposedComps
-			addGlobalItem(DirectCast(entry.Value, XComponent), vbsEngine)
+			addGlobalItem(DirectCast(entry.Value, XComponent), engine)
 		Next
+		vbsEngine = engine
 	End Sub
 
 	''' <summary>
@@ -129,8 +134,16 @@ Public Class XScriptHost
 	''' </summary>
 	Public Sub exposeComponent(ByVal comp As XComponent)
 		If comp.id.Chars(0) <> "_"c Then
-			' Assigning through the indexer means exposing the same id again replaces the entry
-			' instead of throwing.
+			' Exposing the same id again replaces the entry, and its engine items, instead of
+			' throwing.
+			If exposedComps.Contains(comp.id) Then
+				If jsEngine IsNot Nothing Then
+					removeGlobalItem(comp, jsEngine)
+				End If
+				If vbsEngine IsNot Nothing Then
+					removeGlobalItem(comp, vbsEngine)
+				End If
+			End If
 			exposedComps(comp.id) = comp
 			If jsEngine IsNot Nothing Then
 				addGlobalItem(comp, jsEngine)
