@@ -298,6 +298,12 @@ Namespace talrora.xupws
         End Function
     End Class
     
+    ''' <summary>
+    ''' Completion handlers for the asynchronous calls of the SOAP service proxy. Shutdown returns
+    ''' no result, so it uses plain AsyncCompletedEventArgs.
+    ''' </summary>
+    Public Delegate Sub shutdownCompletedEventHandler(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
+    
     '''<remarks/>
     Public Delegate Sub startupCompletedEventHandler(ByVal sender As Object, ByVal e As startupCompletedEventArgs)
     
