@@ -63,7 +63,7 @@ Public Class FormOpenURL
     ''' Closing is cancelled and the form only hidden, so the same instance can be shown again.
     ''' Closing the window does not dispose it.
     ''' </summary>
-    Private Sub FormOpen_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+    Private Sub FormOpenURL_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         Me.Hide()
         e.Cancel = True
     End Sub

@@ -48,7 +48,7 @@ Public Class FormOpenURL
     ''' <summary>
     ''' Closing only hides, keeping this instance and its typed URL for reuse.
     ''' </summary>
-    Private Sub FormOpen_Closing(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+    Private Sub FormOpenURL_Closing(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         Me.Hide()
         e.Cancel = True
     End Sub
