@@ -188,7 +188,7 @@ Namespace talrora.client
                 ' the response.
                 If xev.selector.asynchronous Then
                     'prepare callback function and send the event asynchronously
-                    Dim waiter As IAsyncResult = ws.BeginsendEvent(ev, AddressOf sendEventCallback, Nothing)
+                    ws.BeginsendEvent(ev, AddressOf sendEventCallback, Nothing)
                     Return Nothing
 
                 Else
@@ -279,7 +279,7 @@ Namespace talrora.client
             End Try
 
             'prepare callback function and send the check status request asynchronously
-            Dim waiter As IAsyncResult = ws.BegincheckStatus(status, AddressOf checkStatusCallback, Nothing)
+            ws.BegincheckStatus(status, AddressOf checkStatusCallback, Nothing)
         End Sub
 
         ''' <summary>
@@ -345,12 +345,9 @@ Namespace talrora.client
         ''' </summary>
         Private Sub handleXException(ByVal ex As XException)
             If TypeOf ex Is XFrameworkException Then
-                Dim appEx As XFrameworkException = CType(ex, XFrameworkException)
-
-                If TypeOf appEx Is XUIErrorException Then
-                    Dim uiEx As XUIErrorException = CType(appEx, XUIErrorException)
-                    If TypeOf uiEx Is XUnsupportedUIException Then
-                        Dim unsupportUIEx As XUnsupportedUIException = CType(uiEx, _
+                If TypeOf ex Is XUIErrorException Then
+                    If TypeOf ex Is XUnsupportedUIException Then
+                        Dim unsupportUIEx As XUnsupportedUIException = CType(ex, _
                           XUnsupportedUIException)
                         If unsupportUIEx.attr Is Nothing Then
                             MessageBox.Show(XClientResx.getString("unsupported-ui") & ControlChars.Cr & _
@@ -360,24 +357,23 @@ Namespace talrora.client
                               "Component ID: " & unsupportUIEx.element & "; attribute: " & _
                               unsupportUIEx.attr.Name)
                         End If
-                    ElseIf TypeOf uiEx Is XEventErrorException Then
-                        Dim caEx As XEventErrorException = CType(uiEx, XEventErrorException)
-                        MessageBox.Show(caEx.Message)
-                    ElseIf TypeOf uiEx Is XSelectorErrorException Then
-                        Dim seEx As XSelectorErrorException = CType(uiEx, XSelectorErrorException)
+                    ElseIf TypeOf ex Is XEventErrorException Then
+                        MessageBox.Show(ex.Message)
+                    ElseIf TypeOf ex Is XSelectorErrorException Then
+                        Dim seEx As XSelectorErrorException = CType(ex, XSelectorErrorException)
                         MessageBox.Show(seEx.Message & ControlChars.Cr & "Selector ID: " & seEx.selector)
-                    ElseIf TypeOf uiEx Is XResourceErrorException Then
-                        Dim resEx As XResourceErrorException = CType(uiEx, XResourceErrorException)
+                    ElseIf TypeOf ex Is XResourceErrorException Then
+                        Dim resEx As XResourceErrorException = CType(ex, XResourceErrorException)
                         MessageBox.Show(resEx.Message & ControlChars.Cr & "Resource ID: " & resEx.resource)
-                    ElseIf TypeOf uiEx Is XElementErrorException Then
-                        Dim elemEx As XElementErrorException = CType(uiEx, XElementErrorException)
+                    ElseIf TypeOf ex Is XElementErrorException Then
+                        Dim elemEx As XElementErrorException = CType(ex, XElementErrorException)
                         MessageBox.Show(elemEx.Message & ControlChars.Cr & "Component ID: " & elemEx.element)
-                    ElseIf TypeOf uiEx Is XAttrErrorException Then
-                        Dim attrEx As XAttrErrorException = CType(uiEx, XAttrErrorException)
+                    ElseIf TypeOf ex Is XAttrErrorException Then
+                        Dim attrEx As XAttrErrorException = CType(ex, XAttrErrorException)
                         MessageBox.Show(attrEx.Message & ControlChars.Cr & "Component ID: " & _
                           attrEx.element & "; attribute: " & attrEx.attr.Name)
-                    ElseIf TypeOf uiEx Is XIllegalUIValueException Then
-                        Dim cntEx As XIllegalUIValueException = CType(uiEx, XIllegalUIValueException)
+                    ElseIf TypeOf ex Is XIllegalUIValueException Then
+                        Dim cntEx As XIllegalUIValueException = CType(ex, XIllegalUIValueException)
                         If cntEx.attr Is Nothing Then
                             MessageBox.Show(cntEx.Message & ControlChars.Cr & "Component ID: " & _
                               cntEx.element & ControlChars.Cr & "Content: " & cntEx.value)
@@ -388,21 +384,21 @@ Namespace talrora.client
                         End If
 
                     Else
-                        MessageBox.Show(uiEx.Message)
+                        MessageBox.Show(ex.Message)
                     End If
 
-                ElseIf TypeOf appEx Is XConfigErrorException Then
+                ElseIf TypeOf ex Is XConfigErrorException Then
                     MessageBox.Show(XClientResx.getString("client-config-error") & ControlChars.Cr & _
-                      appEx.Message)
+                      ex.Message)
 
-                ElseIf TypeOf appEx Is XExtErrorException Then
-                    MessageBox.Show(XResx.getString("ext-error") & ControlChars.Cr & appEx.Message)
+                ElseIf TypeOf ex Is XExtErrorException Then
+                    MessageBox.Show(XResx.getString("ext-error") & ControlChars.Cr & ex.Message)
 
-                ElseIf TypeOf appEx Is XUnsupportedUIModelException Then
-                    MessageBox.Show(appEx.Message)
+                ElseIf TypeOf ex Is XUnsupportedUIModelException Then
+                    MessageBox.Show(ex.Message)
 
                 Else
-                    MessageBox.Show(appEx.Message)
+                    MessageBox.Show(ex.Message)
                 End If
 
             Else
@@ -428,10 +424,8 @@ Namespace talrora.client
                         ' one, only the general message is shown.
                         If uiEx.detailException IsNot Nothing Then
                             If TypeOf uiEx.detailException Is XUnsupportedEventException Then
-                                Dim uaEx As XUnsupportedEventException = _
-                                  CType(uiEx.detailException, XUnsupportedEventException)
                                 MessageBox.Show(XClientResx.getString("unsupported-event") & _
-                                  ControlChars.Cr & uaEx.Message)
+                                  ControlChars.Cr & uiEx.detailException.Message)
 
                             ElseIf TypeOf uiEx.detailException Is XUnsupportedUIException Then
                                 Dim unsupportUIEx As XUnsupportedUIException = _
@@ -446,9 +440,7 @@ Namespace talrora.client
                                 End If
 
                             ElseIf TypeOf uiEx.detailException Is XEventErrorException Then
-                                Dim caEx As XEventErrorException = _
-                                  CType(uiEx.detailException, XEventErrorException)
-                                MessageBox.Show(caEx.Message)
+                                MessageBox.Show(uiEx.detailException.Message)
 
                             ElseIf TypeOf uiEx.detailException Is XSelectorErrorException Then
                                 Dim seEx As XSelectorErrorException = _
@@ -559,9 +551,8 @@ Namespace talrora.client
         ''' after a failed server shutdown.
         ''' </summary>
         Private Sub shutdown()
-            Dim refer As New ShutdownElem()
             Try
-                ws.shutdown(refer)
+                ws.shutdown(New ShutdownElem())
 
             Catch ex As SoapException
                 'talrora exceptions are encapsulated in SOAP exception details at the server side
